@@ -73,21 +73,18 @@ public class SwitchMeasurement
     public void Initiate()
     {
         switch_.Check();
+        Dictionary<int, double> loads = Loads();
         foreach (int channel in Agilent34980AClass.Channels(switch_.Scan.ScanList))
         {
             switch_.Route.Closed.Add(channel);
-            if (Agilent34410Class.Armed is { Initialized: true } meter) meter.Measurement.Trigger(Load(channel));
+            if (Agilent34410Class.Armed is { Initialized: true } meter) meter.Measurement.Trigger(loads.TryGetValue(channel, out double ohms) ? ohms : 9.9E+37);
             switch_.Route.Closed.Remove(channel);
         }
     }
 
-    // The resistance that SIM_LOADS wires to a channel; a channel with nothing listed reads open.
-    static double Load(int channel)
-    {
-        var loads = SimulatedDriver.Setting("SIM_LOADS", "").Split(',', StringSplitOptions.RemoveEmptyEntries).Select(entry => entry.Split('='))
-            .ToDictionary(pair => pair.Length == 2 && int.TryParse(pair[0], out int wired) ? wired
-                : throw new FormatException($"SIM_LOADS: '{string.Join("=", pair)}' is not channel=ohms."),
-                pair => SimulatedDriver.Number("SIM_LOADS", pair[1]));
-        return loads.TryGetValue(channel, out double ohms) ? ohms : 9.9E+37;
-    }
+    // The resistance that SIM_LOADS wires to each channel; a channel with nothing listed reads open.
+    static Dictionary<int, double> Loads() => SimulatedDriver.Setting("SIM_LOADS", "").Split(',', StringSplitOptions.RemoveEmptyEntries).Select(entry => entry.Split('='))
+        .ToDictionary(pair => pair.Length == 2 && int.TryParse(pair[0], out int wired) ? wired
+            : throw new FormatException($"SIM_LOADS: '{string.Join("=", pair)}' is not channel=ohms."),
+            pair => SimulatedDriver.Number("SIM_LOADS", pair[1]));
 }

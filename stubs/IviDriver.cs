@@ -1,4 +1,4 @@
-// Stand-in for the IVI driver interop libraries (Ivi.Driver.Interop, Ivi.Visa.Interop) in simulation
+// Stand-in for the IVI driver interop library (Ivi.Driver.Interop) in simulation
 // mode: the real driver library and its instruments cannot be had here. This is what every simulated
 // driver shares; it contacts no instrument. See README.md.
 using System;

@@ -2,6 +2,5 @@
 // here. The switch stand-in's System.IO implements it. See README.md.
 namespace Ivi.Visa.Interop;
 
-
 public interface IFormattedIO488 { IMessage IO { get; } }
 public interface IMessage { void WriteString(string data); }
