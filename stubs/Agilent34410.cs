@@ -11,7 +11,7 @@ namespace Agilent.Agilent34410.Interop;
 public enum Agilent34410ResolutionEnum { Agilent34410ResolutionDefault }
 public enum Agilent34410TriggerSourceEnum { Agilent34410TriggerSourceExternal }
 public enum Agilent34410AutoRangeEnum { Agilent34410AutoRangeOn }
-public enum Agilent34410MeasurementFunctionEnum { Agilent34410MeasurementFunctionResistance }
+public enum Agilent34410MeasurementFunctionEnum { Agilent34410MeasurementFunctionResistance, Agilent34410MeasurementFunctionFourWireResistance }
 public enum Agilent34410DataFormatEnum { Agilent34410DataFormatASCii, Agilent34410DataFormatSREAL }
 public enum Agilent34410MemoryTypeEnum { Agilent34410MemoryTypeDefault }
 

@@ -43,7 +43,11 @@ public abstract class SimulatedDriver : IIviDriver
         DriverOperation.Simulate = Initialized = true;
     }
 
-    public void Close() => Initialized = false;
+    public void Close()
+    {
+        Check();
+        Initialized = false;
+    }
 
     internal void Check()
     {

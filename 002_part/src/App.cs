@@ -89,8 +89,8 @@ public class App
 			// now take resistance readings on the first ten channels 
 			switch_.Route.set_FWire( "3001:3010", true );
 
-			// change the 34410A to measure resistance
-			meter.Measurement.MeasurementFunction = Agilent34410MeasurementFunctionEnum.Agilent34410MeasurementFunctionResistance;
+			// change the 34410A to measure four-wire resistance
+			meter.Measurement.MeasurementFunction = Agilent34410MeasurementFunctionEnum.Agilent34410MeasurementFunctionFourWireResistance;
 
 			// change the 34410A to use autoranging
 			meter.FResistance.AutoRange = Agilent34410AutoRangeEnum.Agilent34410AutoRangeOn;
@@ -149,8 +149,8 @@ public class App
 		}
 		finally
 		{
-			meter.Close();
-			switch_.Close();
+			if (meter.Initialized) meter.Close();
+			if (switch_.Initialized) switch_.Close();
 			
 			Console.WriteLine("Done - Press Enter to Exit");
 			Console.ReadLine();

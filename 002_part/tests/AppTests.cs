@@ -44,9 +44,10 @@ public class AppTests
     }
 
     [Fact]
-    public void ReportsALoadThatDoesNotParse()
+    public void ReportsASettingThatDoesNotParse()
     {
         string output = Run("3001=heavy");
         Assert.Contains("SIM_LOADS: 'heavy' is not a number." + Environment.NewLine + "Done - Press Enter to Exit", output);
+        Assert.Contains("not 'Maker,Model'." + Environment.NewLine + "Done", Run("", "Maker,Model"));
     }
 }
