@@ -2,7 +2,7 @@
 ' instrument identity, sets up the phase noise application for a single sweep over a fixed offset
 ' range, and runs one acquisition. After the sweep completes, it switches Measurement1's X axis to
 ' frequency offset, turns on the band marker, and prints the integrated figures. It then restores
-' the axis and marker and drains the error queue through ReadInstruemtError. Any exception skips
+' the axis and marker and drains the error queue through ReadInstrumentError. Any exception skips
 ' the remaining steps and prints its message, and the driver is closed afterwards only if it was
 ' initialized.
 Imports System
@@ -95,7 +95,7 @@ Module Module1
         CType(Ssa.Application.PhaseNoise.Measurements.Item("Measurement1"), Agilent.AgilentSsa.Interop.IAgilentSsaPNMeasurement).BandMarkerX.Enabled = False
 
 
-        ReadInstruemtError(Ssa)
+        ReadInstrumentError(Ssa)
 
     Catch e As Exception
         Console.WriteLine()
@@ -117,7 +117,7 @@ Module Module1
 
   End Sub
 
-  Sub ReadInstruemtError(ByVal driver As Ivi.Driver.Interop.IIviDriver)
+  Sub ReadInstrumentError(ByVal driver As Ivi.Driver.Interop.IIviDriver)
         '**********************************************
         'read queued Instrument errors
         '**********************************************
